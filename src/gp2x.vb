@@ -79,6 +79,7 @@ Public Class gp2x
 
     Private Sub start()
         annulation = False
+        fini = False
         bplay.Enabled = False : bpause.Enabled = False : bstop.Enabled = False
         charger.Enabled = False : adressevideo.Enabled = False : mode0.Enabled = False
         fcourante = 0 : totalTiles = 1
