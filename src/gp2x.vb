@@ -81,6 +81,7 @@ Public Class gp2x
         annulation = False
         fini = False
         bplay.Enabled = False : bpause.Enabled = False : bstop.Enabled = False
+        fpause() ' a playing preview would put another frame in imag before it is scanned
         charger.Enabled = False : adressevideo.Enabled = False : mode0.Enabled = False
         fcourante = 0 : totalTiles = 1
         ' The pixel tolerance is four times the slider value. The RLE colour tolerance uses the

@@ -65,7 +65,11 @@ Public Class JobTests
     Public Sub CompressWritesTheK2x()
         Dim dir = NewDir()
         Dim pair = {Ramp, Moved(Ramp, Function(r, c) 8 * r + 7 - c)}
-        Dim k2x = Compress(1, Frame(dir, "a", pair), Frame(dir, "b", pair), Frame(dir, "c"))
+        Dim k2x As Byte()
+        Using f = Loaded(Frame(dir, "a", pair), Frame(dir, "b", pair), Frame(dir, "c"))
+            f.bplay.PerformClick() ' a preview left playing changes no frame compressed
+            k2x = Compress(f, 1)
+        End Using
         Assert.Equal({15, 1, 0}, k2x.Take(3).Select(Function(v) CInt(v)))
         Assert.Equal(3, BitConverter.ToUInt16(k2x, 3))
         Assert.Equal(2, BitConverter.ToUInt16(k2x, 5))
