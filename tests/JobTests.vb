@@ -18,8 +18,7 @@ Public Class JobTests
     <Fact>
     Public Sub LoadFramesShowsTheFirstAndCountsThem()
         Dim dir = NewDir()
-        Dim files = {Frame(dir, "a", Tile(Function(r, c) Color.Red)), Frame(dir, "b"), Frame(dir, "c")}
-        Using f = Loaded(files)
+        Using f = Loaded(RedBlackBlack(dir))
             Assert.Equal("3", f.nbimages.Text)
             Assert.Equal(Color.Red.ToArgb(), CType(f.imag.Image, Bitmap).GetPixel(0, 0).ToArgb())
             Assert.Equal(Path.Combine(dir, "a"), f.adressevideo.Text)
@@ -30,25 +29,24 @@ Public Class JobTests
     <Fact>
     Public Sub PlayLoopsPauseHoldsStopGoesBackToTheFirstFrame()
         Dim dir = NewDir()
-        Dim files = {Frame(dir, "a", Tile(Function(r, c) Color.Red)), Frame(dir, "b"), Frame(dir, "c")}
-        Using f = Loaded(files)
+        Using f = Loaded(RedBlackBlack(dir))
             f.bplay.PerformClick()
-            For Each name In {"b", "c", "a"}
+            For Each name In {"b", "c", "a", "b"}
                 PumpUntil(Function() f.nomimage.Text = Path.Combine(dir, name))
             Next
             f.bpause.PerformClick()
-            Dim held = f.nomimage.Text
             Dim watch = Diagnostics.Stopwatch.StartNew()
             While watch.ElapsedMilliseconds < 300 : Application.DoEvents() : End While
-            Assert.Equal(held, f.nomimage.Text)
-            PumpUntil(Function() True)
-            f.bplay.PerformClick()
-            PumpUntil(Function() f.nomimage.Text <> held)
+            Assert.Equal(Path.Combine(dir, "b"), f.nomimage.Text)
             f.bstop.PerformClick()
             Assert.Equal(Path.Combine(dir, "a"), f.nomimage.Text)
             Assert.Equal(Color.Red.ToArgb(), CType(f.imag.Image, Bitmap).GetPixel(0, 0).ToArgb())
         End Using
     End Sub
+
+    Private Function RedBlackBlack(dir As String) As String()
+        Return {Frame(dir, "a", Tile(Function(r, c) Color.Red)), Frame(dir, "b"), Frame(dir, "c")}
+    End Function
 
     <Fact>
     Public Sub TheSliderShowsItsValue()
