@@ -40,7 +40,7 @@ Friend Module Driver
     End Function
 
     ' Presses "load frames" and chooses the files at once in the file dialog.
-    Sub Choose(f As obradex.gp2x, files As String())
+    Sub Choose(f As gp2x, files As String())
         Dim t As New Timer With {.Interval = 50}
         AddHandler t.Tick, Sub()
                                Dim d = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(o) o IsNot f)
@@ -60,15 +60,15 @@ Friend Module Driver
         Return all
     End Function
 
-    Function Loaded(ParamArray files As String()) As obradex.gp2x
-        Dim f As New obradex.gp2x
+    Function Loaded(ParamArray files As String()) As gp2x
+        Dim f As New gp2x
         f.Show()
         Choose(f, files)
         Return f
     End Function
 
     ' Sets the slider, presses "compress frames" and reads the .k2x written beside the first frame.
-    Function Compress(f As obradex.gp2x, tolerance As Integer) As Byte()
+    Function Compress(f As gp2x, tolerance As Integer) As Byte()
         f.tol.Value = tolerance
         f.mode0.PerformClick()
         Return File.ReadAllBytes(f.adressevideo.Text & ".k2x")
