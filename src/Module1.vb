@@ -37,12 +37,14 @@ Private Const FILE_ATTRIBUTE_NORMAL As Long = &H80
         Dim oPos As Long
         GetDossier = LongFileName
 
-        ' Unlike GetFileName, the folder part is kept; only the text from the last dot is dropped.
+        ' Unlike GetFileName, the folder part is kept; only the file name's text from its last dot is
+        ' dropped.
         If Not RemoveExtention Then Exit Function
 
         oPos = InStrRev(GetDossier, ".") - 1
 
-        If oPos <= 0 Then Exit Function
+        ' A dot in a folder name, or first in the file name, is no extension.
+        If oPos <= InStrRev(GetDossier, IO.Path.DirectorySeparatorChar) Then Exit Function
 
         GetDossier = Left(GetDossier, oPos)
 

@@ -60,7 +60,7 @@ Partial Class gp2x
         '
         'OpenFileDialog1
         '
-        Me.OpenFileDialog1.InitialDirectory = "Environment.GetFolderPath(Environment.SpecialFolder.Personal)"
+        Me.OpenFileDialog1.InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Personal)
         '
         'TextBox8
         '

@@ -11,9 +11,10 @@ Public Class gp2x
     Dim imageR(320, 240) As Int16, imageV(320, 240) As Int16, imageB(320, 240) As Int16 'one image
     Dim onetileAR(64) As Int16, onetileAV(64) As Int16, onetileAB(64) As Int16
     Dim onetileBR(64) As Int16, onetileBV(64) As Int16, onetileBB(64) As Int16
-    Dim tilesR(60000, 64) As Int16, tilesV(60000, 64) As Int16, tilesB(60000, 64) As Int16
-    Dim tilesR16(60000, 64) As Int16, tilesV16(60000, 64) As Int16, tilesB16(60000, 64) As Int16
-    Dim tileM(60000, 3) As Int16, oneTileM(3) As Int16
+    ' Room for the 1200 tiles of the frame that passes 60000, as tilesRLE checks after each frame.
+    Dim tilesR(61200, 64) As Int16, tilesV(61200, 64) As Int16, tilesB(61200, 64) As Int16
+    Dim tilesR16(61200, 64) As Int16, tilesV16(61200, 64) As Int16, tilesB16(61200, 64) As Int16
+    Dim tileM(61200, 3) As Int16, oneTileM(3) As Int16
     Dim sensRLE(60000) As Byte
     Dim position, tolerance, toleranceRLE As Byte
     Dim Couleur As Color, nbframes, fcourante As UInt16, totalTiles As UInt16
@@ -35,7 +36,8 @@ Public Class gp2x
         OpenFileDialog1.Multiselect = True
         If OpenFileDialog1.ShowDialog() = DialogResult.OK Then
             If Not OpenFileDialog1.FileNames Is Nothing Then
-                For i As Integer = 0 To OpenFileDialog1.FileNames.Length - 1
+                nbframes = 0
+                For i As Integer = 0 To Math.Min(OpenFileDialog1.FileNames.Length, MAX_FRAMES) - 1
                     images(i) = OpenFileDialog1.FileNames(i)
                     nbframes += 1
                 Next
@@ -91,7 +93,7 @@ Public Class gp2x
     End Sub
 
     Private Sub mode0_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles mode0.Click
-        compressionRLE()
+        If nbframes > 0 Then compressionRLE()
     End Sub
 
     Private Sub compressionRLE()
@@ -100,6 +102,7 @@ Public Class gp2x
         amorcer_tilesRLE()
         fcourante = 0
         Do 'premiere passe
+            imag.Image.Dispose()
             imag.Image = System.Drawing.Image.FromFile(images(fcourante))
             nomimage.Text = GetFileName(images(fcourante), True)
             operation.Text = "compressing frame " & fcourante + 1
@@ -295,6 +298,7 @@ suivante:
 #Region "bplay"
     Private Sub Timer1_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles Timer1.Tick
         nomimage.Text = GetFileName(images(imageplay), True)
+        imag.Image.Dispose()
         imag.Image = System.Drawing.Image.FromFile(images(imageplay))
         imageplay += 1
         ' Wraps back to the first frame so the preview loops.
@@ -413,7 +417,7 @@ suivante:
     End Function
 
     Private Sub calculTopCoul()
-        Dim r0, r1 As Byte, i As Integer, index As Byte, bb As Integer, nbCouleurs As Integer, tri(66000) As Integer
+        Dim r0, r1 As Byte, i As Integer, index As Byte, bb As Integer, nbCouleurs As Integer, tri(65999) As Integer
         For i = 0 To 65999 : topCoul(i) = 0 : Next i
         For i = 0 To 255 : palette(i) = 0 : Next i
         ' Each tile is counted only in the scan order (rows or columns) that gives fewer runs,

@@ -41,17 +41,24 @@ Friend Module Driver
 
     ' Presses "load frames" and chooses the files at once in the file dialog.
     Sub Choose(f As gp2x, files As String())
+        Answer(f, Sub(d)
+                      Dim all = Descendants(d)
+                      all.OfType(Of ComboBox)().First(Function(c) c.DropDownStyle <> ComboBoxStyle.DropDownList).Text = String.Join(" ", files.Select(Function(n) """" & n & """"))
+                      all.OfType(Of Button)().First(Function(b) b.Text = "Open").PerformClick()
+                  End Sub)
+        f.charger.PerformClick()
+    End Sub
+
+    ' Hands the next window that opens over f to reply.
+    Sub Answer(f As gp2x, reply As Action(Of Form))
         Dim t As New Timer With {.Interval = 50}
         AddHandler t.Tick, Sub()
                                Dim d = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(o) o IsNot f)
                                If d Is Nothing Then Return
                                t.Stop()
-                               Dim all = Descendants(d)
-                               all.OfType(Of ComboBox)().First(Function(c) c.DropDownStyle <> ComboBoxStyle.DropDownList).Text = String.Join(" ", files.Select(Function(n) """" & n & """"))
-                               all.OfType(Of Button)().First(Function(b) b.Text = "Open").PerformClick()
+                               reply(d)
                            End Sub
         t.Start()
-        f.charger.PerformClick()
     End Sub
 
     Function Descendants(c As Control) As List(Of Control)

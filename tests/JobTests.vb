@@ -23,6 +23,11 @@ Public Class JobTests
             Assert.Equal(Color.Red.ToArgb(), CType(f.imag.Image, Bitmap).GetPixel(0, 0).ToArgb())
             Assert.Equal(Path.Combine(dir, "a"), f.adressevideo.Text)
             Assert.True(f.bplay.Enabled And f.bpause.Enabled And f.bstop.Enabled)
+            ' A second choice replaces the first; past 200 frames the rest is left out.
+            Choose(f, RedBlackBlack(dir))
+            Assert.Equal("3", f.nbimages.Text)
+            Choose(f, Enumerable.Range(0, 201).Select(Function(k) Frame(dir, k.ToString())).ToArray())
+            Assert.Equal("200", f.nbimages.Text)
         End Using
     End Sub
 
@@ -115,6 +120,7 @@ Public Class JobTests
             f.Reset.PerformClick()
             Assert.Equal("0", f.nbimages.Text)
             Assert.True(f.charger.Enabled And f.mode0.Enabled)
+            f.mode0.PerformClick() ' no frames: nothing to compress
         End Using
     End Sub
 End Class
