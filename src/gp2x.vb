@@ -84,7 +84,7 @@ Public Class gp2x
         fini = False
         bplay.Enabled = False : bpause.Enabled = False : bstop.Enabled = False
         fpause() ' a playing preview would put another frame in imag before it is scanned
-        charger.Enabled = False : adressevideo.Enabled = False : mode0.Enabled = False
+        charger.Enabled = False : adressevideo.Enabled = False : mode0.Enabled = False : Reset.Enabled = False
         fcourante = 0 : totalTiles = 1
         ' The pixel tolerance is four times the slider value. The RLE colour tolerance uses the
         ' slider value as is.

@@ -61,6 +61,16 @@ Friend Module Driver
         t.Start()
     End Sub
 
+    ' Presses b once the form next lets events through, as a user does in the middle of a run.
+    Sub PressSoon(b As Button)
+        Dim t As New Timer With {.Interval = 1}
+        AddHandler t.Tick, Sub()
+                               t.Stop()
+                               b.PerformClick()
+                           End Sub
+        t.Start()
+    End Sub
+
     Function Descendants(c As Control) As List(Of Control)
         Dim all As New List(Of Control) From {c}
         For Each child As Control In c.Controls : all.AddRange(Descendants(child)) : Next

@@ -93,12 +93,7 @@ Public Class JobTests
         Dim dir = NewDir()
         Dim files = {Frame(dir, "a"), Frame(dir, "b"), Frame(dir, "c", Ramp)}
         Using f = Loaded(files)
-            Dim t As New Timer With {.Interval = 1}
-            AddHandler t.Tick, Sub()
-                                   t.Stop()
-                                   f.abort.PerformClick()
-                               End Sub
-            t.Start()
+            PressSoon(f.abort)
             f.mode0.PerformClick()
             Assert.Equal("Cancelled", f.operation.Text)
             Assert.False(File.Exists(Path.Combine(dir, "a.k2x")))
@@ -114,13 +109,20 @@ Public Class JobTests
     <Fact>
     Public Sub ResetClearsTheFramesAndEnablesLoadAndCompress()
         Dim dir = NewDir()
-        Using f = Loaded(Frame(dir, "a"))
+        Dim files = {Frame(dir, "a")}
+        Using f = Loaded(files)
             Compress(f, 1)
             Assert.False(f.charger.Enabled Or f.mode0.Enabled)
             f.Reset.PerformClick()
             Assert.Equal("0", f.nbimages.Text)
             Assert.True(f.charger.Enabled And f.mode0.Enabled)
             f.mode0.PerformClick() ' no frames: nothing to compress
+            ' Reset waits for the end of a run.
+            Choose(f, files)
+            PressSoon(f.Reset)
+            Compress(f, 1)
+            Assert.Equal("OK", f.operation.Text)
+            Assert.Equal("1", f.nbimages.Text)
         End Using
     End Sub
 End Class
