@@ -15,7 +15,7 @@ Public Class gp2x
     Dim tilesR(61200, 64) As Int16, tilesV(61200, 64) As Int16, tilesB(61200, 64) As Int16
     Dim tilesR16(61200, 64) As Int16, tilesV16(61200, 64) As Int16, tilesB16(61200, 64) As Int16
     Dim tileM(61200, 3) As Int16, oneTileM(3) As Int16
-    Dim sensRLE(60000) As Byte
+    Dim sensRLE(MAX_TILES) As Byte
     Dim position, tolerance, toleranceRLE As Byte
     Dim Couleur As Color, nbframes, fcourante As UInt16, totalTiles As UInt16
     Dim i, ii, nbtiles As Integer, iii As Long, tmp As Int16, imageplay As Int16, numliste As Int16
@@ -115,7 +115,7 @@ Public Class gp2x
             If fini = True Then Exit Do
             If fcourante + 1 = nbframes Then Exit Do
             fcourante += 1
-        Loop While fcourante <= 200
+        Loop While fcourante <= MAX_FRAMES
         If annulation = False Then
             ' The palette must exist before either write pass, because ecrireTile looks colours up
             ' in it.
@@ -218,9 +218,8 @@ suivante:
         txtnbtiles.Text = totalTiles
         ' Past 60000 tiles, both flags are set so compressionRLE stops the frame loop and writes
         ' nothing.
-        If totalTiles > 60000 Then
+        If totalTiles > MAX_TILES Then
             MsgBox("too much tiles") : fini = True : annulation = True
-        Else
         End If
     End Sub
 
@@ -408,7 +407,7 @@ suivante:
     End Function
 
     Private Function RLEMap(ByVal map As Integer) As Integer
-        Dim c, a As Byte, aa As Short, b As Byte, cc(200) As Short, copiesMap(200) As Byte
+        Dim c, a As Byte, aa As Short, b As Byte, cc(MAX_FRAMES) As Short, copiesMap(MAX_FRAMES) As Byte
         c = 0 : a = 0 : aa = map_bin(i)
         For b = 1 To nbframes - 1
             If aa = map_bin(map + b * 1200) Then a += 1 Else copiesMap(c) = a : cc(c) = aa : c += 1 : aa = map_bin(map + b * 1200) : a = 0
@@ -536,7 +535,7 @@ suite5:
             If pass > 0 Then
                 ' Clears the flags past the last tile so the final group of 16 has zero padding
                 ' bits.
-                For iii = totalTiles To 59999
+                For iii = totalTiles To MAX_TILES - 1
                     sensRLE(iii) = 0
                 Next
                 For iii = 0 To totalTiles - 1 Step 16
@@ -551,7 +550,7 @@ suite5:
             If pass = 0 Then tailleTiles = 0
             For itile As Long = 0 To totalTiles - 1 : ecrireTile(itile, pass) : Next
             'ecriture map RLE
-            ReDim liste(200) : ReDim colonnes(200)
+            ReDim liste(MAX_FRAMES) : ReDim colonnes(MAX_FRAMES)
             If pass = 0 Then tailleMap = 0
             For iii = 0 To 1199 'colonnes
                 somme = 0 : fullrepet = 0 : firstMap = map_bin(iii)
