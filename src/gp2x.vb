@@ -237,61 +237,61 @@ suivante:
     ''' the caller.
     ''' </summary>
     Private Sub comparertilesRLE(ByVal tile As Integer) ' fonction très compliquée
-        Dim absDiff8, absDiff0, absDiff4, absDiff15, absDiff7, absDiff11 As Integer
-        Dim actif0, actif8, actif4, actif15, actif7, actif11, passetile As Byte
-        Dim scoreD0, scoreH15, scoreD8, scoreH7, scoreD4, scoreH11 As Integer
-        Dim temp As Integer, tilesA, tilesB As Byte
+        Dim absDiffMirD, absDiffAsIs, absDiffRot1, absDiffMirH, absDiffMirDH, absDiffRot2 As Integer
+        Dim actifAsIs, actifMirD, actifRot1, actifMirH, actifMirDH, actifRot2, pixel As Byte
+        Dim scoreAsIs, scoreMirH, scoreMirD, scoreMirDH, scoreRot1, scoreRot2 As Integer
+        Dim scoreMin As Integer, colonne, ligne As Byte
         ' Quick reject on per-channel sums: with tol 1, tolerance is 4, so the sums may differ by
         ' at most 256 before any pixel is compared.
         If Math.Abs(oneTileM(0) - tileM(tile, 0)) > tolerance * 64 Then Exit Sub
         If Math.Abs(oneTileM(1) - tileM(tile, 1)) > tolerance * 64 Then Exit Sub
         If Math.Abs(oneTileM(2) - tileM(tile, 2)) > tolerance * 64 Then Exit Sub 'filtre rapide
 
-        actif0 = 1 : actif15 = 1 : actif8 = 1 : actif7 = 1 : actif4 = 1 : actif11 = 1
-        scoreD0 = 0 : scoreH15 = 0 : scoreD8 = 0 : scoreH7 = 0 : scoreD4 = 0 : scoreH11 = 0
+        actifAsIs = 1 : actifMirH = 1 : actifMirD = 1 : actifMirDH = 1 : actifRot1 = 1 : actifRot2 = 1
+        scoreAsIs = 0 : scoreMirH = 0 : scoreMirD = 0 : scoreMirDH = 0 : scoreRot1 = 0 : scoreRot2 = 0
 
-        For tilesB = 0 To 7
-            For tilesA = 0 To 7 ' A tile d'entrée/sortie B tile huffman  
-                passetile = 8 * tilesB + tilesA
-                If actif0 = 1 Then 'unique
-                    absDiff0 = AbsPixels(tile, passetile, passetile)
-                    If absDiff0 <= tolerance Then scoreD0 = scoreD0 + absDiff0 Else actif0 = 0
+        For ligne = 0 To 7
+            For colonne = 0 To 7
+                pixel = 8 * ligne + colonne
+                If actifAsIs = 1 Then 'unique
+                    absDiffAsIs = AbsPixels(tile, pixel, pixel)
+                    If absDiffAsIs <= tolerance Then scoreAsIs = scoreAsIs + absDiffAsIs Else actifAsIs = 0
                 End If
-                If actif15 = 1 Then 'mirH
-                    absDiff15 = AbsPixels(tile, passetile, 8 * tilesB + 7 - tilesA)
-                    scoreH15 += absDiff15 : If absDiff15 > tolerance Then actif15 = 0
+                If actifMirH = 1 Then 'mirH
+                    absDiffMirH = AbsPixels(tile, pixel, 8 * ligne + 7 - colonne)
+                    scoreMirH += absDiffMirH : If absDiffMirH > tolerance Then actifMirH = 0
                 End If
-                If actif8 = 1 Then 'mirD
-                    absDiff8 = AbsPixels(tile, passetile, 8 * (7 - tilesB) + tilesA)
-                    scoreD8 += absDiff8 : If absDiff8 > tolerance Then actif8 = 0
+                If actifMirD = 1 Then 'mirD
+                    absDiffMirD = AbsPixels(tile, pixel, 8 * (7 - ligne) + colonne)
+                    scoreMirD += absDiffMirD : If absDiffMirD > tolerance Then actifMirD = 0
                 End If
-                If actif7 = 1 Then 'mirDH
-                    absDiff7 = AbsPixels(tile, passetile, 8 * (7 - tilesB) + 7 - tilesA)
-                    scoreH7 += absDiff7 : If absDiff7 > tolerance Then actif7 = 0
+                If actifMirDH = 1 Then 'mirDH
+                    absDiffMirDH = AbsPixels(tile, pixel, 8 * (7 - ligne) + 7 - colonne)
+                    scoreMirDH += absDiffMirDH : If absDiffMirDH > tolerance Then actifMirDH = 0
                 End If
-                If actif4 = 1 Then 'rot1
-                    absDiff4 = AbsPixels(tile, passetile, 8 * tilesA + 7 - tilesB)
-                    scoreD4 += absDiff4 : If absDiff4 > tolerance Then actif4 = 0
+                If actifRot1 = 1 Then 'rot1
+                    absDiffRot1 = AbsPixels(tile, pixel, 8 * colonne + 7 - ligne)
+                    scoreRot1 += absDiffRot1 : If absDiffRot1 > tolerance Then actifRot1 = 0
                 End If
-                If actif11 = 1 Then 'rot2
-                    absDiff11 = AbsPixels(tile, passetile, 8 * (7 - tilesA) + 7 - tilesB)
-                    scoreH11 += absDiff11 : If absDiff11 > tolerance Then actif11 = 0
+                If actifRot2 = 1 Then 'rot2
+                    absDiffRot2 = AbsPixels(tile, pixel, 8 * (7 - colonne) + 7 - ligne)
+                    scoreRot2 += absDiffRot2 : If absDiffRot2 > tolerance Then actifRot2 = 0
                 End If
                 ' A layout is dropped as soon as one pixel differs by more than tolerance, so the
                 ' scan can stop once all six are dropped.
-                If actif0 + actif15 + actif8 + actif7 + actif4 + actif11 = 0 Then Exit Sub
+                If actifAsIs + actifMirH + actifMirD + actifMirDH + actifRot1 + actifRot2 = 0 Then Exit Sub
             Next
         Next
-        temp = 48960 'position initiale unique arbitraire 
-        If actif0 = 1 Then position = 0 : temp = scoreD0
+        scoreMin = 48960 'position initiale unique arbitraire 
+        If actifAsIs = 1 Then position = 0 : scoreMin = scoreAsIs
         ' Multiplying by actif makes a dropped layout compare against 0, and since scores are
         ' never negative, a dropped layout can never win. Among the survivors the lowest total
         ' difference wins.
-        If scoreH15 < temp * actif15 Then position = 1 : temp = scoreH15
-        If scoreD8 < temp * actif8 Then position = 2 : temp = scoreD8
-        If scoreH7 < temp * actif7 Then position = 3 : temp = scoreH7
-        If scoreD4 < temp * actif4 Then position = 4 : temp = scoreD4
-        If scoreH11 < temp * actif11 Then position = 5 : temp = scoreH11
+        If scoreMirH < scoreMin * actifMirH Then position = 1 : scoreMin = scoreMirH
+        If scoreMirD < scoreMin * actifMirD Then position = 2 : scoreMin = scoreMirD
+        If scoreMirDH < scoreMin * actifMirDH Then position = 3 : scoreMin = scoreMirDH
+        If scoreRot1 < scoreMin * actifRot1 Then position = 4 : scoreMin = scoreRot1
+        If scoreRot2 < scoreMin * actifRot2 Then position = 5 : scoreMin = scoreRot2
     End Sub
 
 #Region "bplay"
