@@ -389,17 +389,17 @@ suivante:
                 If start + repet = 64 Then Exit For
                 ' Same as RLE0 but walks the tile column by column: scan step k reads pixel 8*(k
                 ' mod 8)+k\8, for example k=9 reads pixel 9, k=1 reads pixel 8.
-                startx = Int((start + repet) / 8) : starty = start + repet - 8 * startx
-                startis = 8 * starty + startx
-                repetx = Int(start / 8) : repety = start - 8 * repetx
+                repetx = Int((start + repet) / 8) : repety = start + repet - 8 * repetx
                 repetis = 8 * repety + repetx
-                diffR = Math.Abs(tilesR16(tile, startis) - tilesR16(tile, repetis))
-                diffV = Math.Abs(tilesV16(tile, startis) - tilesV16(tile, repetis))
-                diffB = Math.Abs(tilesB16(tile, startis) - tilesB16(tile, repetis))
+                startx = Int(start / 8) : starty = start - 8 * startx
+                startis = 8 * starty + startx
+                diffR = Math.Abs(tilesR16(tile, repetis) - tilesR16(tile, startis))
+                diffV = Math.Abs(tilesV16(tile, repetis) - tilesV16(tile, startis))
+                diffB = Math.Abs(tilesB16(tile, repetis) - tilesB16(tile, startis))
                 If diffR + diffV + diffB > toleranceRLE Then Exit For
             Next repet
-            oneTileCou16(c1) = rle1Indexes(repetis)
-            If pass = 1 Then topCoul(rle1Indexes(repetis)) = topCoul(rle1Indexes(repetis)) + 1
+            oneTileCou16(c1) = rle1Indexes(startis)
+            If pass = 1 Then topCoul(rle1Indexes(startis)) = topCoul(rle1Indexes(startis)) + 1
             oneTileCop(c1) = repet - 1
             start += repet : c1 += 1
         End While
