@@ -416,25 +416,25 @@ suivante:
     End Function
 
     Private Sub calculTopCoul()
-        Dim r0, r1 As Byte, i As Integer, index As Byte, bb As Integer, nbCouleurs As Integer, tri(65999) As Integer
+        Dim r0, r1 As Byte, i As Integer, maxAgain As Byte, seuil As Integer, nbCouleurs As Integer, tri(65999) As Integer
         For i = 0 To 65999 : topCoul(i) = 0 : Next i
         For i = 0 To 255 : palette(i) = 0 : Next i
         ' Each tile is counted only in the scan order (rows or columns) that gives fewer runs,
         ' which is the order ecrireTile later writes.
-        index = 7 : For itile As Integer = 0 To totalTiles - 1 : r0 = RLE0(itile, index, 0) : r1 = RLE1(itile, index, 0) : If r1 < r0 Then RLE1(itile, index, 1) Else RLE0(itile, index, 1)
+        maxAgain = 7 : For itile As Integer = 0 To totalTiles - 1 : r0 = RLE0(itile, maxAgain, 0) : r1 = RLE1(itile, maxAgain, 0) : If r1 < r0 Then RLE1(itile, maxAgain, 1) Else RLE0(itile, maxAgain, 1)
         Next
         For i = 0 To 65999 : tri(i) = topCoul(i) : Next i
         ' After the ascending sort, tri(65744) is the 256th largest of the 66000 counts and is
         ' used as the admission threshold.
-        System.Array.Sort(tri) : bb = tri(65744)
+        System.Array.Sort(tri) : seuil = tri(65744)
         ' A threshold of at least 1 keeps colours that are never used out of the palette. Slots
         ' left unfilled stay 0.
-        If bb = 0 Then bb = 1
+        If seuil = 0 Then seuil = 1
         nbCouleurs = 0 : i = 0
         While nbCouleurs < 256
             ' Colours reach the threshold in ascending colour order, and at most 256 are taken, so
             ' ties at the threshold favour lower values.
-            If topCoul(i) >= bb Then palette(nbCouleurs) = i : nbCouleurs += 1
+            If topCoul(i) >= seuil Then palette(nbCouleurs) = i : nbCouleurs += 1
             i += 1
             If i = 65999 Then Exit Sub
         End While
@@ -451,62 +451,62 @@ suivante:
     End Sub
 
     Private Sub ecrireTile(ByVal tile As Long, ByVal pass As Byte)
-        Dim a, b, c As Byte, ii As Integer, r5 As Byte = 7
-        a = RLE0(tile, r5, 0) : b = RLE1(tile, r5, 0) '------------------------------------------------------RLE EN ACTION
-        Dim RLEMax As Byte, bgx As UInt16
+        Dim a, b, c As Byte, ii As Integer, maxAgain As Byte = 7
+        a = RLE0(tile, maxAgain, 0) : b = RLE1(tile, maxAgain, 0) '------------------------------------------------------RLE EN ACTION
+        Dim RLEMax As Byte, valeur As UInt16
         If b < a Then
-            RLEMax = b : sensRLE(tile) = 1 : RLE1(tile, r5, 2)
+            RLEMax = b : sensRLE(tile) = 1 : RLE1(tile, maxAgain, 2)
         Else
-            RLEMax = a : sensRLE(tile) = 0 : RLE0(tile, r5, 2)
+            RLEMax = a : sensRLE(tile) = 0 : RLE0(tile, maxAgain, 2)
         End If
-        Dim total8TilesBonnePosition As Byte = 0, total24Couleurs As Byte = 0, topCouls(64) As Byte
+        Dim total24Couleurs As Byte = 0, topCouls(64) As Byte
         For c = 0 To 63 : topCouls(c) = 0 : Next
-        For c = 0 To RLEMax - 1 : bgx = oneTileCou16(c) : For ii = 0 To 255
-                If bgx = palette(ii) Then
+        For c = 0 To RLEMax - 1 : valeur = oneTileCou16(c) : For ii = 0 To 255
+                If valeur = palette(ii) Then
                     topCouls(c) = 1 : total24Couleurs += 1 : GoTo suite5
                 End If
             Next ii
 suite5:
         Next c
-        Dim patate As Integer = 0, i1 As Integer = 0, i2 As Integer = 0, water As Int32 = 0
-        While patate < 64
+        Dim pixels As Integer = 0, i1 As Integer = 0, i2 As Integer = 0, octetImpair As Int32 = 0
+        While pixels < 64
             ' One control byte per pair of runs: two 3-bit run lengths and two palette flags.
             ' Example: runs stored as 7 and 2, both in the palette, give 7*32+2*4+2+1 = 235.
-            bgx = (oneTileCop(i1) * 32) + (oneTileCop(i1 + 1) * 4) + (topCouls(i1) * 2) + topCouls(i1 + 1)
-            ecriture(bgx, 1, pass)
+            valeur = (oneTileCop(i1) * 32) + (oneTileCop(i1 + 1) * 4) + (topCouls(i1) * 2) + topCouls(i1 + 1)
+            ecriture(valeur, 1, pass)
             If pass = 0 Then
                 ' In pass 0, tailleTiles counts 16-bit words: two single bytes make one word, and
                 ' a leftover byte still counts as a whole word.
-                If water = 1 Then tailleTiles += 1
-                water = 1 - water 'alternance entre 0 et 1
+                If octetImpair = 1 Then tailleTiles += 1
+                octetImpair = 1 - octetImpair 'alternance entre 0 et 1
             End If
-            patate += oneTileCop(i1) + 1 : i2 += 1 : If patate < 64 Then i2 += 1
-            patate += oneTileCop(i1 + 1) + 1
+            pixels += oneTileCop(i1) + 1 : i2 += 1 : If pixels < 64 Then i2 += 1
+            pixels += oneTileCop(i1 + 1) + 1
             i1 += 2
         End While
         If pass = 0 Then
-            If water = 1 Then tailleTiles += 1
+            If octetImpair = 1 Then tailleTiles += 1
         End If
-        water = 0
+        octetImpair = 0
         For i1 = 0 To i2 - 1
-            bgx = oneTileCou16(i1)
+            valeur = oneTileCou16(i1)
             ' A colour not in the palette is written as its full 16-bit value. A palette colour is
             ' written as a one-byte index.
-            If topCouls(i1) = 0 Then ecriture(bgx, 2, pass) : If pass = 0 Then tailleTiles += 1
+            If topCouls(i1) = 0 Then ecriture(valeur, 2, pass) : If pass = 0 Then tailleTiles += 1
 
             If topCouls(i1) = 1 Then
                 For c = 0 To 255
-                    If bgx = palette(c) Then Exit For 'si on trouve la couleur dans la palette, on quitte
+                    If valeur = palette(c) Then Exit For 'si on trouve la couleur dans la palette, on quitte
                 Next
                 ecriture(c, 1, pass)
                 If pass = 0 Then
-                    If water = 1 Then tailleTiles += 1
-                    water = 1 - water 'alternance de 0 et 1
+                    If octetImpair = 1 Then tailleTiles += 1
+                    octetImpair = 1 - octetImpair 'alternance de 0 et 1
                 End If
             End If
         Next
         If pass = 0 Then
-            If water = 1 Then tailleTiles += 1
+            If octetImpair = 1 Then tailleTiles += 1
         End If
     End Sub
 
@@ -516,21 +516,21 @@ suite5:
     ''' </summary>
     Private Sub fecrireK2x(ByVal NomFichierRLE As String, ByVal pass As Byte) 'lecture pour info et écriture du .k2x
         Console.WriteLine("pass: " & pass)
-        Dim espace As Boolean() = New Boolean(60000) {}, tolValeur As Byte = tol.Value, RLE3 As Byte = 15, audio As Byte = 0, bgx As UInt16
+        Dim tolValeur As Byte = tol.Value, version As Byte = 15, audio As Byte = 0, valeur As UInt16
         Dim firstMap As UInt16, fullrepet As Byte, colonnes() As Byte, b As Byte, somme As Byte
-        Dim liste() As UInt16, quatreDebitAffichage As UInt16
+        Dim liste() As UInt16, sensRLE16 As UInt16
         indexRLE = 0 : indexCopies = 0
         Try
             If pass > 0 Then
                 bw = New BinaryWriter(File.Create(NomFichierRLE))
                 ' Header: three bytes, then nbframes and totalTiles as UInt16. tailleTiles and
                 ' tailleMap are Integer, so each is written as 4 bytes.
-                bw.Write(RLE3) : bw.Write(tolValeur) : bw.Write(audio) : bw.Write(nbframes) : bw.Write(totalTiles) : bw.Write(tailleTiles)
+                bw.Write(version) : bw.Write(tolValeur) : bw.Write(audio) : bw.Write(nbframes) : bw.Write(totalTiles) : bw.Write(tailleTiles)
                 ' tailleMap is counted in bytes and stored here in 16-bit words.
                 tailleMap = tailleMap / 2 : bw.Write(tailleMap)
             End If
             For iii = 0 To 255
-                bgx = palette(iii) : ecriture(bgx, 2, pass)
+                valeur = palette(iii) : ecriture(valeur, 2, pass)
             Next iii
             If pass > 0 Then
                 ' Clears the flags past the last tile so the final group of 16 has zero padding
@@ -542,9 +542,9 @@ suite5:
                     ' One bit per tile for scan order (1 = columns), 16 tiles per word, first tile
                     ' in the top bit. Example: only tiles 0 and 15 column-wise gives 32768+1 =
                     ' 32769.
-                    quatreDebitAffichage = sensRLE(iii + 0) * 32768 + sensRLE(iii + 1) * 16384 + sensRLE(iii + 2) * 8192 + sensRLE(iii + 3) * 4096 + sensRLE(iii + 4) * 2048 + sensRLE(iii + 5) * 1024 + sensRLE(iii + 6) * 512 + sensRLE(iii + 7) * 256 + _
+                    sensRLE16 = sensRLE(iii + 0) * 32768 + sensRLE(iii + 1) * 16384 + sensRLE(iii + 2) * 8192 + sensRLE(iii + 3) * 4096 + sensRLE(iii + 4) * 2048 + sensRLE(iii + 5) * 1024 + sensRLE(iii + 6) * 512 + sensRLE(iii + 7) * 256 + _
                     sensRLE(iii + 8) * 128 + sensRLE(iii + 9) * 64 + sensRLE(iii + 10) * 32 + sensRLE(iii + 11) * 16 + sensRLE(iii + 12) * 8 + sensRLE(iii + 13) * 4 + sensRLE(iii + 14) * 2 + sensRLE(iii + 15) * 1
-                    ecriture(quatreDebitAffichage, 2, pass)
+                    ecriture(sensRLE16, 2, pass)
                 Next
             End If
             If pass = 0 Then tailleTiles = 0
@@ -566,13 +566,13 @@ suite5:
                 ' <= 21, so all 10 indices are written raw after a 0 marker. With 6 runs the run
                 ' form is used: count, 6 repeat bytes, then 6 indices.
                 If nbframes * 2 <= (somme + 1) * 3 Then 'nombre de frames affiché en 0x000*, sinon en 0x1000 + taille de la tile
-                    bgx = 0 : tailleMap += 2 : ecriture(bgx, 2, pass) 'déclencheur tout les tiles de la colonne
+                    valeur = 0 : tailleMap += 2 : ecriture(valeur, 2, pass) 'déclencheur tout les tiles de la colonne
                     somme = nbframes - 1
                     For b = 0 To nbframes - 1
                         liste(b) = map_bin(iii + b * 1200)
                     Next
                 Else
-                    bgx = somme + 1 : tailleMap += 2 : ecriture(bgx, 2, pass) 'déclencheur tout les tiles de la colonne
+                    valeur = somme + 1 : tailleMap += 2 : ecriture(valeur, 2, pass) 'déclencheur tout les tiles de la colonne
                     For b = 0 To somme
                         ecriture(colonnes(b), 1, pass) : tailleMap += 1
                     Next b
@@ -586,8 +586,8 @@ suite5:
             For iii = 0 To 1200 * nbframes - 1 Step 5
                 ' Five layout codes (0..5, each under 8) are packed in base 8 into one UInt16.
                 ' Example: codes 1,0,0,0,2 give 4096+2 = 4098.
-                bgx = (mapMirroirs(iii)) * 8 * 8 * 8 * 8 + mapMirroirs(iii + 1) * 8 * 8 * 8 + mapMirroirs(iii + 2) * 8 * 8 + mapMirroirs(iii + 3) * 8 + mapMirroirs(iii + 4)
-                ecriture(bgx, 2, pass)
+                valeur = (mapMirroirs(iii)) * 8 * 8 * 8 * 8 + mapMirroirs(iii + 1) * 8 * 8 * 8 + mapMirroirs(iii + 2) * 8 * 8 + mapMirroirs(iii + 3) * 8 + mapMirroirs(iii + 4)
+                ecriture(valeur, 2, pass)
             Next iii
             If pass > 0 Then bw.Close()
         Finally
