@@ -17,7 +17,6 @@ Private Const FILE_ATTRIBUTE_NORMAL As Long = &H80
     Public Function GetFileName(ByVal LongFileName As String, ByVal RemoveExtention As Boolean) As String
 
         Dim oPos As Long
-        GetFileName = LongFileName
         oPos = InStrRev(LongFileName, "\")
         ' With no backslash InStrRev returns 0, so the whole string is kept as the name.
         GetFileName = Mid(LongFileName, oPos + 1)
@@ -32,21 +31,21 @@ Private Const FILE_ATTRIBUTE_NORMAL As Long = &H80
 
     End Function
 
-    Public Function GetDossier(ByVal LongFileName As String, ByVal RemoveExtention As Boolean) As String
+    Public Function GetFilePath(ByVal LongFileName As String, ByVal RemoveExtention As Boolean) As String
 
         Dim oPos As Long
-        GetDossier = LongFileName
+        GetFilePath = LongFileName
 
         ' Unlike GetFileName, the folder part is kept; only the file name's text from its last dot is
         ' dropped.
         If Not RemoveExtention Then Exit Function
 
-        oPos = InStrRev(GetDossier, ".") - 1
+        oPos = InStrRev(GetFilePath, ".") - 1
 
         ' A dot in a folder name, or first in the file name, is no extension.
-        If oPos <= InStrRev(GetDossier, IO.Path.DirectorySeparatorChar) Then Exit Function
+        If oPos <= InStrRev(GetFilePath, IO.Path.DirectorySeparatorChar) Then Exit Function
 
-        GetDossier = Left(GetDossier, oPos)
+        GetFilePath = Left(GetFilePath, oPos)
 
     End Function
 
@@ -125,7 +124,7 @@ Private Const FILE_ATTRIBUTE_NORMAL As Long = &H80
 
     Public Function pair(ByVal Number As Long) As Boolean
         ' Only the lowest bit decides, so negative numbers also work.
-        pair = CBool(Number And 1) = 0
+        pair = (Number And 1) = 0
     End Function
 
     Public Function impair(ByVal Number As Long) As Boolean

@@ -47,7 +47,7 @@ Public Class gp2x
         Else : Exit Sub
         End If
         nomvideo = GetFileName(images(0), True)
-        adressevideo.Text = GetDossier(images(0), True)
+        adressevideo.Text = GetFilePath(images(0), True)
         bplay.Enabled = True
         bpause.Enabled = True
         bstop.Enabled = True
@@ -124,10 +124,10 @@ Public Class gp2x
             Application.DoEvents()
             ' Pass 0 has to run first, so that pass 1 can write tailleTiles and tailleMap in the
             ' header.
-            fecrireK2x(GetDossier(adressevideo.Text, True) & ".k2x", 0) 'calculer la longueur du fichier
+            fecrireK2x(GetFilePath(adressevideo.Text, True) & ".k2x", 0) 'calculer la longueur du fichier
             operation.Text = "writting .k2x file"
             Application.DoEvents()
-            fecrireK2x(GetDossier(adressevideo.Text, True) & ".k2x", 1) 'écriture du fichier
+            fecrireK2x(GetFilePath(adressevideo.Text, True) & ".k2x", 1) 'écriture du fichier
             operation.Text = "OK"
         Else
             operation.Text = "Cancelled"
