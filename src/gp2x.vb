@@ -12,9 +12,9 @@ Public Class gp2x
     Dim onetileAR(64) As Int16, onetileAV(64) As Int16, onetileAB(64) As Int16
     Dim onetileBR(64) As Int16, onetileBV(64) As Int16, onetileBB(64) As Int16
     ' Room for the 1200 tiles of the frame that passes 60000, as tilesRLE checks after each frame.
-    Dim tilesR(61200, 64) As Int16, tilesV(61200, 64) As Int16, tilesB(61200, 64) As Int16
-    Dim tilesR16(61200, 64) As Int16, tilesV16(61200, 64) As Int16, tilesB16(61200, 64) As Int16
-    Dim tileM(61200, 3) As Int16, oneTileM(3) As Int16
+    Dim tilesR(MAX_TILES + 1200, 64) As Int16, tilesV(MAX_TILES + 1200, 64) As Int16, tilesB(MAX_TILES + 1200, 64) As Int16
+    Dim tilesR16(MAX_TILES + 1200, 64) As Int16, tilesV16(MAX_TILES + 1200, 64) As Int16, tilesB16(MAX_TILES + 1200, 64) As Int16
+    Dim tileM(MAX_TILES + 1200, 3) As Int16, oneTileM(3) As Int16
     Dim sensRLE(MAX_TILES) As Byte
     Dim position, tolerance, toleranceRLE As Byte
     Dim Couleur As Color, nbframes, fcourante As UInt16, totalTiles As UInt16
